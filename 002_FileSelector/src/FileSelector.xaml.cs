@@ -24,10 +24,11 @@ namespace FileSelector
 
         /// <summary>
         /// Defaults to an empty string rather than null, so the getter does not throw before any
-        /// file is chosen.
+        /// file is chosen. Binds two-way by default, so a browsed or typed file reaches the bound
+        /// source.
         /// </summary>
         public static readonly DependencyProperty FileNameProperty =
-            DependencyProperty.Register("FileName", typeof(String), typeof(FileSelector), new PropertyMetadata(""));
+            DependencyProperty.Register("FileName", typeof(String), typeof(FileSelector), new FrameworkPropertyMetadata("", FrameworkPropertyMetadataOptions.BindsTwoWayByDefault));
  
         public static readonly DependencyProperty FileFilterProperty =
             DependencyProperty.Register("FileFilter", typeof(String), typeof(FileSelector), new PropertyMetadata("All Files(*.*)|*.*"));

@@ -41,9 +41,7 @@ namespace SmartText
             //言語変更
             App.LoadLanguage(Properties.Settings.Default.Lang);
 
-            //AppInfoのデータ画面バインド
             _info = ((App)Application.Current).Info;
-            grid.DataContext = _info;
             if (!_info.HasCommandLineArgs)
             {
                 //コマンドラインからの起動では無い場合、前回のデータで画面表示する
@@ -68,6 +66,9 @@ namespace SmartText
                     this.Height = w.Height;
                 }
             }
+            // Bound only now, as AppInfo does not notify changes to the file names set above.
+            //AppInfoのデータ画面バインド
+            grid.DataContext = _info;
         }
 
         /// <summary>

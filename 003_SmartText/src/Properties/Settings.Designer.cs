@@ -49,7 +49,7 @@ namespace SmartText.Properties {
         
         [global::System.Configuration.UserScopedSettingAttribute()]
         [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-        [global::System.Configuration.DefaultSettingValueAttribute("0,0,0,0")]
+        [global::System.Configuration.DefaultSettingValueAttribute("Empty")]
         public global::System.Windows.Rect WindowPosition {
             get {
                 return ((global::System.Windows.Rect)(this["WindowPosition"]));
