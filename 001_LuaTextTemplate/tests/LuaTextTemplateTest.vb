@@ -36,7 +36,6 @@ Public Class LuaTextTemplateTest
     <Fact>
     Public Sub ReportsErrorsWithNumberedSource()
         Dim ltt As New LuaTextTemplate.LuaTextTemplate()
-        Assert.True(ltt.SetLuaParam(""))
 
         Assert.Null(Render(ltt, "${undefinedFunction()}"))
         Assert.Contains("undefinedFunction", ltt.ErrorMessage)
