@@ -189,19 +189,15 @@ Public Class LuaTextTemplate : Implements IDisposable
     End Function
 
     Public Function SetParam(ByVal param As Dictionary(Of String, Object)) As Boolean
-        ' The _G table is fetched before the reset, so values land in _G and reach the fresh
-        ' globals table only through __index.
-        Dim gt As LuaTable = s_lua.GetTable(STR_GLOBAL_TABLE)
-
+        ' Values are set after the reset as globals, so they land in the fresh globals table and
+        ' are gone after the next reset.
         s_lua.DoString(CODE_RESET_ENV)
 
         Dim key As String
 
         For Each key In param.Keys
-            gt(key) = param(key)
+            s_lua(key) = param(key)
         Next
-
-        gt.Dispose()
 
         Return True
     End Function

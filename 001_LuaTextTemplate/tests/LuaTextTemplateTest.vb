@@ -55,5 +55,9 @@ Public Class LuaTextTemplateTest
         Assert.True(ltt.SetLuaParam("second = 2"))
 
         Assert.Equal("nil 2" + vbCrLf, Render(ltt, "${tostring(first)} ${second}"))
+
+        Assert.True(ltt.SetParam(New Dictionary(Of String, Object) From {{"third", 3}}))
+        Assert.True(ltt.SetParam(New Dictionary(Of String, Object) From {{"fourth", 4}}))
+        Assert.Equal("nil 4" + vbCrLf, Render(ltt, "${tostring(third)} ${fourth}"))
     End Sub
 End Class

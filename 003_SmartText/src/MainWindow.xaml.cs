@@ -34,7 +34,13 @@ namespace SmartText
             InitializeComponent();
 
             //前バージョンから設定を持ち越す
-            Properties.Settings.Default.Upgrade();
+            if (Properties.Settings.Default.UpgradeRequired)
+            {
+                // Only on the first start of this version, so later starts keep their own values.
+                Properties.Settings.Default.Upgrade();
+                Properties.Settings.Default.UpgradeRequired = false;
+                Properties.Settings.Default.Save();
+            }
             //起動時に保存プロパティを読み込む
             Properties.Settings.Default.Reload();
 

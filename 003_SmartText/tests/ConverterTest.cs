@@ -31,24 +31,24 @@ namespace SmartText.Tests
         [Fact]
         public void CsvRowsReachTheTemplateByHeader()
         {
-            var path = WriteFile("items.csv", "id,name,note\r\n1,Apple,\"red, sweet\"\r\n2,Pear,\"it's \"\"green\"\"\"\r\n");
+            var path = WriteFile("items.csv", "id,name,note\r\n1,Apple,\"red, sweet\"\r\n2,Pear,\"it's \"\"green\"\"\"\r\nNaN,+81,\"1,000\"\r\n");
 
             var result = Render(CSVToLua.ConvertToLua(path, Encoding.UTF8),
                 "#{for r in enum(items) do}\r\n${r.id}:${r.name}:${r.note}\r\n#{end}");
 
-            Assert.Equal("1:Apple:red, sweet\r\n2:Pear:it's \"green\"\r\n", result);
+            Assert.Equal("1:Apple:red, sweet\r\n2:Pear:it's \"green\"\r\nNaN:+81:1,000\r\n", result);
         }
 
         [Fact]
         public void XmlElementsAndAttributesReachTheTemplateByName()
         {
             var path = WriteFile("data.xml",
-                "<data version=\"2\"><item>a</item><item>b</item><owner kind=\"person\"><name>Ann</name></owner><title>Hello</title></data>");
+                "<data version=\"2\" ratio=\"1,5\"><item>a</item><item>b</item><owner kind=\"person\"><name>Ann</name></owner><title>Infinity</title></data>");
 
             var result = Render(XMLToLua.ConvertToLua(path, Encoding.UTF8),
-                "${data.version} #{for i in enum(data.item) do}${i} #{end}${data.owner.kind} ${data.owner.name} ${data.title}");
+                "${data.version} ${data.ratio} #{for i in enum(data.item) do}${i} #{end}${data.owner.kind} ${data.owner.name} ${data.title}");
 
-            Assert.Equal("2 a b person Ann Hello", result);
+            Assert.Equal("2 1,5 a b person Ann Infinity", result);
         }
     }
 }

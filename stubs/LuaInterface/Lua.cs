@@ -11,7 +11,7 @@ namespace LuaInterface
     {
         /// <summary>
         /// setfenv(0, t) as in Lua 5.1: the registry's entry LUA_RIDX_GLOBALS (2) is the globals
-        /// table that every chunk loaded afterwards, and GetTable, see.
+        /// table that every chunk loaded afterwards sees and the indexer sets.
         /// </summary>
         private const string CODE_SETFENV = "function setfenv(level, t) debug.getregistry()[2] = t end";
 
@@ -43,34 +43,17 @@ namespace LuaInterface
             }
         }
 
-        public LuaTable GetTable(string fullPath)
+        /// <summary>
+        /// Sets a global in the current globals table.
+        /// </summary>
+        public object this[string fullPath]
         {
-            return new LuaTable(_lua.GetTable(fullPath));
+            set { _lua[fullPath] = value; }
         }
 
         public void Close()
         {
             _lua.Close();
-        }
-    }
-
-    public class LuaTable : IDisposable
-    {
-        private readonly NLua.LuaTable _table;
-
-        internal LuaTable(NLua.LuaTable table)
-        {
-            _table = table;
-        }
-
-        public object this[string field]
-        {
-            set { _table[field] = value; }
-        }
-
-        public void Dispose()
-        {
-            _table.Dispose();
         }
     }
 }

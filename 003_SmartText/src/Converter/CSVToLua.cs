@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Text;
 using LumenWorks.Framework.IO.Csv;
 using System.IO;
@@ -77,8 +78,10 @@ namespace SmartText.Converter
         private static string GetValue(string value)
         {
             double d;
-            // Numeric fields are written unquoted, e.g. 42 stays 42 while abc becomes 'abc'.
-            if (double.TryParse(value, out d))
+            // Fields that Lua reads as the same number are written unquoted, e.g. 42 stays 42 while
+            // abc, 1,000, +81 and NaN become quoted strings.
+            if (double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out d)
+                && !double.IsNaN(d) && !double.IsInfinity(d) && !value.TrimStart().StartsWith("+"))
             {
                 //数値変換に成功した場合 => 数値であることを返す
                 return value;

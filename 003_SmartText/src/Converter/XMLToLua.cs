@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Text;
 using System.Xml;
@@ -158,8 +159,10 @@ namespace SmartText.Converter
         private static string GetValue(string value)
         {
             double d;
-            // Anything double.TryParse accepts is written unquoted as a Lua number.
-            if (double.TryParse(value, out d))
+            // Only values that Lua reads as the same number are written unquoted; 1,5, +81, NaN and
+            // Infinity become quoted strings.
+            if (double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out d)
+                && !double.IsNaN(d) && !double.IsInfinity(d) && !value.TrimStart().StartsWith("+"))
             {
                 //数値変換に成功した場合 => 数値であることを返す
                 return value;
