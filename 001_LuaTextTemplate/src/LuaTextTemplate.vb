@@ -9,8 +9,6 @@ Imports LuaInterface.Exceptions
 ''' </summary>
 Public Class LuaTextTemplate : Implements IDisposable
 #Region "Const"
-    Private Const STR_GLOBAL_TABLE As String = "_G"
-
     Private Const REG_STAT_TAG_START As String = "#\{"
     Private Const REG_STAT_TAG_END As String = "\}"
     Private Const REG_STAT_ESCAPE_TAG As String = "#\\\{"
