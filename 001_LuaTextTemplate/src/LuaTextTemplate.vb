@@ -258,7 +258,7 @@ Public Class LuaTextTemplate : Implements IDisposable
     End Function
 
     Public Function RenderText(ByVal iLine As Integer, ByVal sLine As String, ByVal newLine As String) As Boolean
-        s_sb.Append(sLine + CStr(IIf(newLine Is Nothing, String.Empty, vbCr + vbLf)))
+        s_sb.Append(sLine + CStr(IIf(newLine Is Nothing, String.Empty, vbCrLf)))
         Return True
     End Function
 
