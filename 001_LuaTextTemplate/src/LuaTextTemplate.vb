@@ -97,7 +97,7 @@ Public Class LuaTextTemplate : Implements IDisposable
     End Property
 
     Private Shared s_lastTemplate As String
-    Private Shared s_sb As New System.Text.StringBuilder
+    Private Shared s_sb As New StringBuilder
     Private Shared s_lua As Lua = Nothing
     Private Shared s_sLuaCode As String = Nothing
 
@@ -175,7 +175,7 @@ Public Class LuaTextTemplate : Implements IDisposable
 
         Dim lineNum As Integer = 1
 
-        For Each oneLine As String In Text.RegularExpressions.Regex.Split(sCode, vbCrLf)
+        For Each oneLine As String In Regex.Split(sCode, vbCrLf)
             ' Numbering stops at the first blank or whitespace-only line, which also drops the
             ' trailing empty piece after "return 0".
             If oneLine.Trim() = String.Empty Then Exit For
@@ -222,7 +222,7 @@ Public Class LuaTextTemplate : Implements IDisposable
         Dim iLineNum As Integer = 1
 
         ' Lines split on CRLF only, so a template using bare LF becomes one line.
-        For Each sLine As String In Text.RegularExpressions.Regex.Split(sTemplate, vbCrLf)
+        For Each sLine As String In Regex.Split(sTemplate, vbCrLf)
             If _regStat.IsMatch(sLine) Then
                 iLastIndex = 0
 
