@@ -162,13 +162,13 @@ namespace SmartText
                     }
                 }
             }
-            catch (Exception exe)
+            catch (Exception ex)
             {
                 //すべて例外の場合
                 txtOutputText.Foreground = new SolidColorBrush(Colors.Red);
                 // Any exception from reading, converting, generating or writing ends up here, and
                 // OutputSuccess stays false so a command-line run leaves the window open.
-                _info.OutputText = exe.Message + "\r\n" + exe.StackTrace;
+                _info.OutputText = ex.Message + "\r\n" + ex.StackTrace;
 
                 _info.OutputSuccess = false;
                 MessageBox.Show(App.GetLanguageText("generate_ng"), Title, MessageBoxButton.OK, MessageBoxImage.Warning);
