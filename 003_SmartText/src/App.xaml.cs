@@ -93,7 +93,7 @@ namespace SmartText
 			string dir = string.Format("{0}\\Language\\", WinForm.Application.StartupPath);
 			string path = dir + lang + ".xaml";
 			if(File.Exists(path) == false) {
-				MessageBox.Show(string.Format("Cannot find language file {0}", dir + lang + ".xaml"), Current.MainWindow.Title, MessageBoxButton.OK, MessageBoxImage.Hand);
+				MessageBox.Show(string.Format("Cannot find language file {0}", path), Current.MainWindow.Title, MessageBoxButton.OK, MessageBoxImage.Hand);
 				return false;
 			}
 			ResourceDictionary dict;
